@@ -46,8 +46,6 @@ Public Class global_quickvalidation
                     Exit Sub
                 End If
 
-                Dim noParams As Boolean = String.IsNullOrEmpty(requ.Url.Query)
-
                 Dim fromDB As Boolean = False
                 Dim validProfile As Boolean
                 Do
@@ -315,7 +313,7 @@ Public Class global_quickvalidation
             Dim maxRecords As Integer = 5
             Dim licConnection As AutoprovLibs.ServerLicense.Lic = CType(Web.HttpContext.Current.Application("AppVarName_License"), AutoprovLibs.ServerLicense.Lic)
 
-            Dim syncResultList As List(Of AutoprovLibs.v2.Structures.Sync.SyncResult) = HelpersAutoprov.dbSync.PhoneLicensing.SyncLicenses(licConnection, dbConfig, maxRecords, HelpersAutoprov.Enums.Sync.RequestType.LicensingGetValidLicensesByID, QS.LicenseKey)
+            HelpersAutoprov.dbSync.PhoneLicensing.SyncLicenses(licConnection, dbConfig, maxRecords, HelpersAutoprov.Enums.Sync.RequestType.LicensingGetValidLicensesByID, QS.LicenseKey)
         Loop
 
         Dim lic_isInvalid As Boolean = False
