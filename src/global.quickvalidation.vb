@@ -133,7 +133,7 @@ Public Class global_quickvalidation
             Friend exMessage As String
             Friend innerException As Exception
             Public Sub New(code As ExceptionCode, ex As Exception)
-                Me.exCode = CInt(code)
+                Me.exCode = code
                 Me.exMessage = [Enum].GetName(GetType(ExceptionCode), code)
                 Me.innerException = ex
             End Sub
