@@ -111,7 +111,7 @@ Public Class global_quickvalidation
                 Me.Exceptions.Add(New qsException(ExceptionCode.try_catch_exception, ex))
             End Try
         End Sub
-#Region "objObjParams"
+#Region "qsParamsStr"
         Friend Class qsParamsStr
             ' aid;licid;prevlicid;customernumber;tagstr;brandid;buildnumber;isdemo;responseclearxml
 
@@ -339,7 +339,7 @@ Public Class global_quickvalidation
 
         isDemoVersion.InnerText = lic_isInvalid.ToString
 
-        'END licensectonrol
+        'END license control
         Dim x As Xml.XmlNode
         x = lic.SelectSingleNode("//ActivationID")
         If x IsNot Nothing Then x.InnerText = jk.LicenseKey
